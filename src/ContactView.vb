@@ -277,6 +277,11 @@ Public Class ContactView
     End Sub
 
     Private Sub _client_UserSignOut(ByVal sender As Object, ByVal e As Msnp.UserSignedOutEventArgs) Handles _client.UserSignOut
+        If Me.InvokeRequired Then
+            Me.Invoke(New EventHandler(Of Msnp.UserSignedOutEventArgs)(AddressOf _client_UserSignOut), sender, e)
+            Return
+        End If
+
         Me.ResetAllNodes()
     End Sub
 #End Region

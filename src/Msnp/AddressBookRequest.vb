@@ -26,7 +26,7 @@ Friend Class AddressBookRequest
   End Sub
 
   Public Sub New()
-    Me.New(New Uri("https://contacts.msn.com/abservice/abservice.asmx"))
+    Me.New(New Uri(My.Settings.AddressBookUri))
   End Sub
 
   Protected Overrides Sub Dispose(ByVal disposing As Boolean)

@@ -20,7 +20,7 @@ Namespace Msnp
         End Sub
 
         Public Sub New()
-            Me.New(New Uri("https://contacts.msn.com/abservice/SharingService.asmx"))
+            Me.New(New Uri(My.Settings.MembershipListUri))
         End Sub
 
 #End Region

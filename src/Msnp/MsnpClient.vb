@@ -172,6 +172,9 @@ Namespace Msnp
 
         Private Sub _notificationClient_UserSignOut(ByVal sender As Object, ByVal e As UserSignedOutEventArgs) Handles _notificationClient.UserSignOut
             Me._signedIn = False
+            ' A sign-out from elsewhere (OTH) empties the lists as SignOut does.
+            Me._groupList.Clear()
+            Me._contactList.Clear()
             RaiseEvent UserSignOut(Me, e)
         End Sub
 

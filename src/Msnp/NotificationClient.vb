@@ -47,6 +47,15 @@ Namespace Msnp
         ByVal sender As Object, _
         ByVal e As ContactStatusChangedEventArgs)
 
+    ''' <summary>
+    ''' Sets the shared CVR name and version from this program's assembly, and the Unix epoch.
+    ''' </summary>
+    Shared Sub New()
+      Dim assemblyName As Reflection.AssemblyName = Reflection.Assembly.GetExecutingAssembly().GetName()
+      _clientName = assemblyName.Name
+      _clientVersion = assemblyName.Version
+      _unixBeginDate = New DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc)
+    End Sub
     'Creates an anonymous instance of the NotificationClient class, with an 
     'empty sign-in name
     Public Sub New()
@@ -179,8 +188,9 @@ Namespace Msnp
       If _disposedValue Then _
           Throw New ObjectDisposedException(Me.GetType().Name)
 
-      ' Default notification server host and port; an xfr reply may move the connection elsewhere.
-      Me.Connect("messenger.hotmail.com", 1863)
+      ' Notification server host and port from the settings; an xfr reply may move the connection
+      ' elsewhere.
+      Me.Connect(My.Settings.NotificationServerHost, My.Settings.NotificationServerPort)
     End Sub
     'Disconnects from the server and returns to a state where the client can be 
     'connected again
@@ -215,7 +225,7 @@ Namespace Msnp
       End If
 
       ' Command names are matched in lower case. Most replies carry the transaction ID in
-      ' params(0), so their data starts at params(1); ubx, nln and fln are read from params(0).
+      ' params(0), so their data starts at params(1); ubx, nln, fln and out are read from params(0).
       ' Branches index params without checking its length, so a short reply throws
       ' IndexOutOfRangeException.
       Select Case command
@@ -309,8 +319,8 @@ Namespace Msnp
           Me.Disconnect()
           ' Disconnect runs first, so handlers see a closed connection. OTH raises
           ' OtherClientSignedIn; SSD and other reasons raise no event.
-          If params.Length >= 2 Then
-            Select Case params(1)
+          If params.Length >= 1 Then
+            Select Case params(0)
               Case "OTH"
                 RaiseEvent UserSignOut(Me, _
                     New UserSignedOutEventArgs( _
@@ -453,7 +463,7 @@ Namespace Msnp
           End If
 
           ' Only the text between the first and second colon is kept as the value, including the
-          ' space after the colon: "Nickname: Bob" gives " Bob".
+          ' space after the colon: "Nickname: Bob" gives " Bob", which Nickname trims.
           Dim payloadLineParams() As String = payloadLine.Split(":"c)
           If payloadLineParams.Length < 2 Then Continue Do
 
@@ -484,7 +494,7 @@ Namespace Msnp
                   Dim loginTime As DateTime = _unixBeginDate + _
                       TimeSpan.FromSeconds(timeValue)
                 Case "Nickname"
-                  _userDisplayName = payloadValue
+                  _userDisplayName = payloadValue.TrimStart()
                 Case "Home Phone"
                 Case "Work Phone"
                 Case "Mobile Phone"

@@ -396,8 +396,8 @@ Namespace Msnp
             MyBase.New(uri)
         End Sub
         Sub New()
-            ' Default sign-in endpoint. Use the Uri overload to target another one.
-            Me.New(New Uri("https://loginnet.passport.com/RST.srf"))
+            ' Sign-in endpoint from the settings. Use the Uri overload to target another one.
+            Me.New(New Uri(My.Settings.LoginUri))
         End Sub
 #End Region
 
