@@ -260,6 +260,8 @@ Public Class ContactView
         For Each group As Msnp.Group In e.Contact.Groups
             Me.EditGroupNode(group)
         Next
+        ' The status text is drawn by OnPaint, not held in the node, so it is repainted here.
+        Me.Invalidate()
     End Sub
 
     Private Sub _client_UserContactListReceived(ByVal sender As Object, ByVal e As EventArgs) Handles _client.UserContactListReceived
@@ -277,11 +279,6 @@ Public Class ContactView
     End Sub
 
     Private Sub _client_UserSignOut(ByVal sender As Object, ByVal e As Msnp.UserSignedOutEventArgs) Handles _client.UserSignOut
-        If Me.InvokeRequired Then
-            Me.Invoke(New EventHandler(Of Msnp.UserSignedOutEventArgs)(AddressOf _client_UserSignOut), sender, e)
-            Return
-        End If
-
         Me.ResetAllNodes()
     End Sub
 #End Region

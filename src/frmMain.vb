@@ -50,12 +50,7 @@ Public Class frmMain
 
 #Region "MsnpClient events"
   Private Sub _msnpClient_UserSignOut(ByVal sender As Object, ByVal e As MessengerDotNET.Msnp.UserSignedOutEventArgs) Handles _msnpClient.UserSignOut
-    ' A sign-out from elsewhere arrives on the connection's thread.
-    If Me.InvokeRequired Then
-      Me.Invoke(New EventHandler(Of Msnp.UserSignedOutEventArgs)(AddressOf _msnpClient_UserSignOut), sender, e)
-    Else
-      tbDisplayName.Enabled = False
-    End If
+    tbDisplayName.Enabled = False
   End Sub
 
   Private Sub _msnpClient_UserSignInFailed(ByVal sender As Object, ByVal e As System.EventArgs) Handles _msnpClient.UserSignInFailed
