@@ -175,6 +175,7 @@ Public Class ContactView
             Dim rect As New Rectangle(node.Bounds.X, node.Bounds.Y + 2, Me.ClientRectangle.Right - rect.X, Me.ItemHeight)
 
             nodeText = node.Text
+            format.Dispose()
             format = New StringFormat()
             format.FormatFlags = StringFormatFlags.NoWrap
             format.LineAlignment = StringAlignment.Center
@@ -204,11 +205,14 @@ Public Class ContactView
             End If
             g.DrawString(nodeText, font, brush, rectText, format)
             If isContact Then g.DrawString(nodeAditionalText, font, Brushes.DarkGray, rectAdditional, format)
+            ' The bold group font is made for this node only.
+            If Not isContact Then font.Dispose()
 
             If node.IsExpanded Then
                 Me.DrawNodes(g, node.Nodes)
             End If
         Next
+        format.Dispose()
     End Sub
 
     ''' <summary>
@@ -243,6 +247,7 @@ Public Class ContactView
             Me.SelectedNode = target.Node
             If intoView Then Me.SelectedNode.Toggle()
         End If
+        MyBase.OnMouseClick(e)
     End Sub
 
 #Region "_client events"
@@ -279,6 +284,11 @@ Public Class ContactView
     End Sub
 
     Private Sub _client_UserSignOut(ByVal sender As Object, ByVal e As Msnp.UserSignedOutEventArgs) Handles _client.UserSignOut
+        If Me.InvokeRequired Then
+            Me.Invoke(New EventHandler(Of Msnp.UserSignedOutEventArgs)(AddressOf _client_UserSignOut), sender, e)
+            Return
+        End If
+
         Me.ResetAllNodes()
     End Sub
 #End Region

@@ -50,7 +50,12 @@ Public Class frmMain
 
 #Region "MsnpClient events"
   Private Sub _msnpClient_UserSignOut(ByVal sender As Object, ByVal e As MessengerDotNET.Msnp.UserSignedOutEventArgs) Handles _msnpClient.UserSignOut
-    tbDisplayName.Enabled = False
+    ' A sign-out from elsewhere arrives on another thread, like UserSignInSucceeded.
+    If Me.InvokeRequired Then
+      Me.Invoke(New EventHandler(Of MessengerDotNET.Msnp.UserSignedOutEventArgs)(AddressOf _msnpClient_UserSignOut), sender, e)
+    Else
+      tbDisplayName.Enabled = False
+    End If
   End Sub
 
   Private Sub _msnpClient_UserSignInFailed(ByVal sender As Object, ByVal e As System.EventArgs) Handles _msnpClient.UserSignInFailed

@@ -71,6 +71,7 @@ Friend Class AddressBookRequest
     Dim stream As IO.Stream = Assembly.GetExecutingAssembly().GetManifestResourceStream(RootNamespace.GetRootNamespace(Me) & ".AddressBookRequest.xml")
     Dim soapEnvelope As New XmlDocument()
     soapEnvelope.Load(stream)
+    stream.Close()
     MyBase.Execute(soapEnvelope)
   End Sub
 

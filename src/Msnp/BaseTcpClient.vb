@@ -168,7 +168,7 @@ Namespace Msnp
         ''' <summary>
         ''' Reads and handles one line, then queues the next read on the thread pool, so commands
         ''' are handled one at a time in arrival order. The loop ends at end of stream, on an
-        ''' IOException, or when the client is no longer connected.
+        ''' IOException or ObjectDisposedException, or when the client is no longer connected.
         ''' </summary>
         Private Sub ReadNextCommand()
             If _disposedValue Then Exit Sub
@@ -196,16 +196,22 @@ Namespace Msnp
 
                     Trace.WriteLine("<<< " & commandString)
 
-                    InterpretCommand(baseCommand, commandParams)
+                    ' A command whose handling fails is logged, and reading goes on with the next.
+                    Try
+                        InterpretCommand(baseCommand, commandParams)
+                    Catch ex As Exception When Not TypeOf ex Is IO.IOException
+                        Trace.WriteLine(String.Format("Error interpreting command: {0}", ex.ToString))
+                    End Try
 
                     Dim Caller As New ReadNextCommandDelegate(AddressOf Me.ReadNextCommand)
                     ' Queued only after InterpretCommand returns, so a slow handler delays all
                     ' later reads.
                     Caller.BeginInvoke(Nothing, Nothing)
 
-                Catch ex As IO.IOException
-                    ' Closing the socket in Disconnect ends a pending read with an IOException,
-                    ' which is logged only while still connected.
+                Catch ex As Exception When TypeOf ex Is IO.IOException OrElse TypeOf ex Is ObjectDisposedException
+                    ' Closing the socket in Disconnect ends a pending read with an IOException, or
+                    ' an ObjectDisposedException once the stream is closed, which is logged only
+                    ' while still connected.
                     If _client.Connected Then Trace.WriteLine(String.Format("Error reading command: {0}", ex.ToString))
 
                 End Try
@@ -215,10 +221,16 @@ Namespace Msnp
         End Sub
         ''' <summary>
         ''' Runs on a thread-pool thread, so Connected handlers that touch Windows Forms controls
-        ''' must marshal to the UI thread. EndConnect rethrows any connection failure here.
+        ''' must marshal to the UI thread. EndConnect rethrows any connection failure here, where it
+        ''' is logged and nothing more happens.
         ''' </summary>
         Private Sub ConnectCallback(ByVal ar As IAsyncResult)
-            _client.EndConnect(ar)
+            Try
+                _client.EndConnect(ar)
+            Catch ex As SocketException
+                Trace.WriteLine(String.Format("Error connecting: {0}", ex.Message))
+                Exit Sub
+            End Try
             _networkStream = _client.GetStream
             ' ASCII is used in both directions, so characters outside it are replaced.
             _networkTextWriter = New StreamWriter(_networkStream, Encoding.ASCII)

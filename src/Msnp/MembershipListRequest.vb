@@ -53,6 +53,7 @@ Namespace Msnp
             stream = Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream(RootNamespace.GetRootNamespace(Me) & ".MessengerListRequest.xml")
             Dim xml As New XmlDocument
             xml.Load(stream)
+            stream.Close()
 
             MyBase.Execute(xml)
         End Sub
@@ -63,10 +64,9 @@ Namespace Msnp
             For Each memberNode As XmlNode In membersNodeList
                 Dim nameNode As XmlElement
 
-                ' The first member without a CID ends the loop, so any later members of the same
-                ' list are skipped.
+                ' A member without a CID is skipped, and the later members of the list are still read.
                 If memberNode("CID") Is Nothing Then
-                    Exit For
+                    Continue For
                 End If
                 ' Long.Parse throws on a CID that is not a whole number in Long range.
                 cid = Long.Parse(memberNode("CID").InnerText)

@@ -425,6 +425,7 @@ Namespace Msnp
                 Dim xmlStream As System.IO.Stream = .GetManifestResourceStream(RootNamespace.GetRootNamespace(Me) & ".LoginRequest.xml")
                 xmlDoc = New System.Xml.XmlDocument
                 xmlDoc.Load(xmlStream)
+                xmlStream.Close()
             End With
 
             Dim xmlNsMgr As New System.Xml.XmlNamespaceManager(xmlDoc.NameTable)

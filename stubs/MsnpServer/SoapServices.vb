@@ -79,7 +79,8 @@ Partial Friend Class SoapServices
   End Sub
 
   ''' <summary>
-  ''' Allow and Block from the account's contacts; Reverse from the accounts that hold it.
+  ''' Allow and Block from the account's contacts; Reverse from the accounts that hold it. A
+  ''' contact with no account is an e-mail member, without a CID.
   ''' </summary>
   Private Function FindMembership(ByVal account As XElement) As XDocument
     Dim reverse As IEnumerable(Of XElement) = From other In _server.Accounts.Values _
@@ -105,7 +106,8 @@ Partial Friend Class SoapServices
   End Function
 
   Private Function ContactAccounts(ByVal account As XElement, ByVal role As String) As IEnumerable(Of XElement)
-    Return From c In account.Elements("contact") Where c.@role = role Select _server.Accounts(c.@name)
+    Return From c In account.Elements("contact") Where c.@role = role _
+           Select If(_server.Accounts.ContainsKey(c.@name), _server.Accounts(c.@name), c)
   End Function
 
   Private Function Membership(ByVal role As String, ByVal members As IEnumerable(Of XElement)) As XElement
@@ -114,7 +116,7 @@ Partial Friend Class SoapServices
              <Members>
                <%= From m In members Select _
                    <Member>
-                     <CID><%= m.@cid %></CID>
+                     <%= If(m.@cid Is Nothing, Nothing, <CID><%= m.@cid %></CID>) %>
                      <PassportName><%= m.@name %></PassportName>
                      <IsPassportNameHidden>false</IsPassportNameHidden>
                      <DisplayName><%= m.@displayName %></DisplayName>
@@ -124,7 +126,7 @@ Partial Friend Class SoapServices
   End Function
 
   ''' <summary>
-  ''' The account's groups, each of its contacts as Regular, and itself as Me.
+  ''' The account's groups, each of its contacts with an account as Regular, and itself as Me.
   ''' </summary>
   Private Function FindAll(ByVal account As XElement) As XDocument
     Return <?xml version="1.0" encoding="utf-8"?>
@@ -142,7 +144,8 @@ Partial Friend Class SoapServices
                          </Group> %>
                    </groups>
                    <contacts>
-                     <%= From c In account.Elements("contact") Select Me.AddressBookContact(_server.Accounts(c.@name), "Regular", c.@group) %>
+                     <%= From c In account.Elements("contact") Where _server.Accounts.ContainsKey(c.@name) _
+                         Select Me.AddressBookContact(_server.Accounts(c.@name), "Regular", c.@group) %>
                      <%= Me.AddressBookContact(account, "Me", Nothing) %>
                    </contacts>
                  </ABFindAllResult>

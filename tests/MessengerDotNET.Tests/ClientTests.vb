@@ -61,6 +61,16 @@ Public Class ClientTests
   End Sub
 
   <Fact()> _
+  Public Sub SignInSendsANonAsciiPasswordAsIs()
+    Dim client As MsnpClient = Me.NewClient()
+    Dim succeeded As Boolean
+    AddHandler client.UserSignInSucceeded, Sub(s, e) succeeded = True
+    client.SignIn("dora@mail.example", "pässword", Contact.OnlineStatus.Online)
+
+    StandIn.WaitFor(Function() succeeded, "UserSignInSucceeded")
+  End Sub
+
+  <Fact()> _
   Public Sub ContactListIsReceivedAndSentToTheServer()
     Dim client As MsnpClient = Me.NewClient()
     Dim received As Boolean
@@ -109,6 +119,21 @@ Public Class ClientTests
     StandIn.WaitFor(Function() changes.Contains(Contact.OnlineStatus.Offline), "alice offline")
 
     Assert.Equal(New Contact.OnlineStatus() {Contact.OnlineStatus.Online, Contact.OnlineStatus.Busy, Contact.OnlineStatus.Offline}, changes.ToArray())
+  End Sub
+
+  <Fact()> _
+  Public Sub AFailingHandlerDoesNotStopTheLaterCommands()
+    Dim user As MsnpClient = Me.SignedInClient(StandIn.UserName)
+    Dim changes As Integer
+    AddHandler user.ContactStatusChanged, Sub(s, e)
+                                            changes += 1
+                                            If changes = 1 Then Throw New InvalidOperationException("The first change fails.")
+                                          End Sub
+
+    Dim alice As MsnpClient = Me.SignedInClient(StandIn.ContactName)
+    StandIn.WaitFor(Function() changes = 1, "alice online")
+    alice.UserStatus = Contact.OnlineStatus.Busy
+    StandIn.WaitFor(Function() changes = 2, "alice busy")
   End Sub
 
   <Fact()> _

@@ -141,9 +141,15 @@ Public Class FormTests
   <Fact()> _
   Public Sub SignInElsewhereResetsTheWindow()
     Me.SignIn()
-    Me.SignInElsewhere(StandIn.UserName)
+    ' The sign-out arrives on the client's thread, and the controls must be reset on their own.
+    Control.CheckForIllegalCrossThreadCalls = True
+    Try
+      Me.SignInElsewhere(StandIn.UserName)
 
-    StandIn.WaitFor(Function() Not _form.tbDisplayName.Enabled, "the display-name box disabled")
-    StandIn.WaitFor(Function() Me.Groups.Count = 0, "the tree emptied")
+      StandIn.WaitFor(Function() Not _form.tbDisplayName.Enabled, "the display-name box disabled")
+      StandIn.WaitFor(Function() Me.Groups.Count = 0, "the tree emptied")
+    Finally
+      Control.CheckForIllegalCrossThreadCalls = False
+    End Try
   End Sub
 End Class

@@ -76,36 +76,47 @@ Namespace Msnp.Soap
     End Sub
 
     Private Sub EndGetRequestStream(ByVal ar As IAsyncResult)
+      ' Read once, since Abort or Dispose on another thread may set the field to Nothing.
+      Dim request As HttpWebRequest = _httpRequest
       'The Loading process was aborted in the meantime
-      If _httpRequest Is Nothing Then Exit Sub
+      If request Is Nothing Then Exit Sub
 
-      ' A WebException here or in EndGetResponse ends the request silently; ReadXML is not called.
+      ' A WebException here or in EndGetResponse, or a reply that is not XML, ends the request
+      ' silently; ReadXML is not called.
       Try
-        Using writeStream As Stream = _httpRequest.EndGetRequestStream(ar)
+        Using writeStream As Stream = request.EndGetRequestStream(ar)
           Dim doc As XmlDocument = CType(ar.AsyncState, XmlDocument)
-          ' The document is written with ASCII encoding.
-          doc.Save(New System.Xml.XmlTextWriter(writeStream, System.Text.Encoding.ASCII))
+          ' The document is written in UTF-8, without a byte order mark, as ContentType says.
+          doc.Save(New System.Xml.XmlTextWriter(writeStream, New System.Text.UTF8Encoding(False)))
         End Using
 
-        _httpRequest.BeginGetResponse(AddressOf EndGetResponse, Nothing)
+        request.BeginGetResponse(AddressOf EndGetResponse, Nothing)
       Catch ex As WebException
       End Try
     End Sub
     Private Sub EndGetResponse(ByVal ar As IAsyncResult)
+      Dim request As HttpWebRequest = _httpRequest
       'The Loading process was aborted in the meantime
-      If _httpRequest Is Nothing Then Exit Sub
+      If request Is Nothing Then Exit Sub
 
       Dim response As HttpWebResponse
       Try
-        response = CType(_httpRequest.EndGetResponse(ar), HttpWebResponse)
+        response = CType(request.EndGetResponse(ar), HttpWebResponse)
       Catch ex As WebException
+        ' An error status still carries a response, which is closed to free its connection.
+        If ex.Response IsNot Nothing Then ex.Response.Close()
         Exit Sub
       End Try
 
       Dim readDoc As New XmlDocument
-      Using readStream As Stream = response.GetResponseStream()
-        readDoc.Load(readStream)
-      End Using
+      Try
+        Using readStream As Stream = response.GetResponseStream()
+          readDoc.Load(readStream)
+        End Using
+      Catch ex As XmlException
+        ' A malformed or truncated reply ends the request like a failed one.
+        Exit Sub
+      End Try
       Me.ReadXML(readDoc)
     End Sub
 
