@@ -28,9 +28,9 @@ Public Class ClientTests
   ''' <summary>
   ''' Signs in and waits for the contact list and the server's reply to the initial status.
   ''' </summary>
-  Private Function SignedInClient(ByVal name As String) As MsnpClient
+  Private Function SignedInClient(ByVal name As String, Optional ByVal password As String = StandIn.Password) As MsnpClient
     Dim client As MsnpClient = Me.NewClient()
-    client.SignIn(name, StandIn.Password, Contact.OnlineStatus.Online)
+    client.SignIn(name, password, Contact.OnlineStatus.Online)
     StandIn.WaitFor(Function() client.SignedIn AndAlso client.UserContact IsNot Nothing AndAlso client.UserContact.Status = Contact.OnlineStatus.Online, name & " signed in")
     Return client
   End Function
@@ -45,6 +45,9 @@ Public Class ClientTests
     StandIn.WaitFor(Function() succeeded, "UserSignInSucceeded")
     Assert.True(client.SignedIn)
     Assert.Equal("User Name", client.UserDisplayName)
+
+    ' A password outside ASCII reaches the sign-in service as typed.
+    Me.SignedInClient("dora@mail.example", "pässword")
   End Sub
 
   <Fact()> _
@@ -58,16 +61,6 @@ Public Class ClientTests
     Assert.Equal("wsse:FailedAuthentication", fault.FaultCode)
     Assert.Equal("The name or the password is wrong.", fault.FaultMessage)
     Assert.False(client.SignedIn)
-  End Sub
-
-  <Fact()> _
-  Public Sub SignInSendsANonAsciiPasswordAsIs()
-    Dim client As MsnpClient = Me.NewClient()
-    Dim succeeded As Boolean
-    AddHandler client.UserSignInSucceeded, Sub(s, e) succeeded = True
-    client.SignIn("dora@mail.example", "pässword", Contact.OnlineStatus.Online)
-
-    StandIn.WaitFor(Function() succeeded, "UserSignInSucceeded")
   End Sub
 
   <Fact()> _
@@ -110,6 +103,8 @@ Public Class ClientTests
     AddHandler user.ContactStatusChanged, Sub(s, e)
                                             If e.Contact.PassportName = StandIn.ContactName Then SyncLock changes : changes.Add(e.Contact.Status) : End SyncLock
                                           End Sub
+    ' A handler that fails stops none of the later commands.
+    AddHandler user.ContactStatusChanged, Sub(s, e) Throw New InvalidOperationException("A failing handler.")
 
     Dim alice As MsnpClient = Me.SignedInClient(StandIn.ContactName)
     StandIn.WaitFor(Function() changes.Contains(Contact.OnlineStatus.Online), "alice online")
@@ -119,21 +114,6 @@ Public Class ClientTests
     StandIn.WaitFor(Function() changes.Contains(Contact.OnlineStatus.Offline), "alice offline")
 
     Assert.Equal(New Contact.OnlineStatus() {Contact.OnlineStatus.Online, Contact.OnlineStatus.Busy, Contact.OnlineStatus.Offline}, changes.ToArray())
-  End Sub
-
-  <Fact()> _
-  Public Sub AFailingHandlerDoesNotStopTheLaterCommands()
-    Dim user As MsnpClient = Me.SignedInClient(StandIn.UserName)
-    Dim changes As Integer
-    AddHandler user.ContactStatusChanged, Sub(s, e)
-                                            changes += 1
-                                            If changes = 1 Then Throw New InvalidOperationException("The first change fails.")
-                                          End Sub
-
-    Dim alice As MsnpClient = Me.SignedInClient(StandIn.ContactName)
-    StandIn.WaitFor(Function() changes = 1, "alice online")
-    alice.UserStatus = Contact.OnlineStatus.Busy
-    StandIn.WaitFor(Function() changes = 2, "alice busy")
   End Sub
 
   <Fact()> _
