@@ -64,7 +64,8 @@ Namespace Msnp
             For Each memberNode As XmlNode In membersNodeList
                 Dim nameNode As XmlElement
 
-                ' A member without a CID is skipped, and the later members of the list are still read.
+                ' A member without a CID is skipped, and the later members of the list are still
+                ' read.
                 If memberNode("CID") Is Nothing Then
                     Continue For
                 End If
