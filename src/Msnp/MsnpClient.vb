@@ -178,11 +178,11 @@ Namespace Msnp
             RaiseEvent UserSignOut(Me, e)
         End Sub
 
-        Private Sub _loginClient_AuthorizationFailed(ByVal sender As Object, ByVal e As AuthorizationFailedEventArgs) Handles _loginRequest.AuthorizationFailed
+        Private Sub _loginRequest_AuthorizationFailed(ByVal sender As Object, ByVal e As AuthorizationFailedEventArgs) Handles _loginRequest.AuthorizationFailed
             RaiseEvent UserSignInFailed(Me, e)
         End Sub
 
-        Private Sub _loginClient_AuthorizationSucceeded(ByVal sender As Object, ByVal e As EventArgs) Handles _loginRequest.AuthorizationSucceeded
+        Private Sub _loginRequest_AuthorizationSucceeded(ByVal sender As Object, ByVal e As EventArgs) Handles _loginRequest.AuthorizationSucceeded
             Me._notificationClient.SendSecurityToken(Me._loginRequest.SecurityToken)
         End Sub
 
