@@ -158,7 +158,7 @@ Public Class ContactView
         Dim group As Msnp.Group = Nothing
         Dim contact As Msnp.Contact = Nothing
         Dim nodeText As String = Nothing
-        Dim nodeAditionalText As String = Nothing
+        Dim nodeAdditionalText As String = Nothing
 
         Dim node As TreeNode
 
@@ -195,8 +195,8 @@ Public Class ContactView
             rectText.X += (node.Level + 1) * 16
             Dim rectAdditional As Rectangle
             If isContact Then
-                'aditional text
-                nodeAditionalText = String.Format("({0})", Helper.GetNameFromStatus(contact.Status))
+                'additional text
+                nodeAdditionalText = String.Format("({0})", Helper.GetNameFromStatus(contact.Status))
                 rectAdditional = New Rectangle(rectText.X + textSizef.Width, rect.Y, rect.Width, rect.Height)
             End If
 
@@ -204,7 +204,7 @@ Public Class ContactView
                 g.FillRectangle(Brushes.SkyBlue, New Rectangle(Me.ClientRectangle.Left, rect.Y, Me.ClientRectangle.Right, rect.Height))
             End If
             g.DrawString(nodeText, font, brush, rectText, format)
-            If isContact Then g.DrawString(nodeAditionalText, font, Brushes.DarkGray, rectAdditional, format)
+            If isContact Then g.DrawString(nodeAdditionalText, font, Brushes.DarkGray, rectAdditional, format)
             ' The bold group font is made for this node only.
             If Not isContact Then font.Dispose()
 

@@ -16,7 +16,7 @@ Namespace Msnp
     ''' </summary>
     MustInherit Class BaseTcpClient : Implements IDisposable
 #Region "Constants"
-        Protected Const _paramSeperator As Char = " "c
+        Protected Const _paramSeparator As Char = " "c
 #End Region
 
 #Region "Events"
@@ -185,7 +185,7 @@ Namespace Msnp
                     If commandString Is Nothing Then Exit Sub
 
 
-                    commandTokens = commandString.Split(_paramSeperator)
+                    commandTokens = commandString.Split(_paramSeparator)
                     lastParamIndex = commandTokens.GetUpperBound(0)
                     baseCommand = commandTokens(0).ToLower
                     ' For a line with only a command, lastParamIndex is 0 and this gives an empty

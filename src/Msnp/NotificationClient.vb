@@ -267,8 +267,8 @@ Namespace Msnp
         Case "cvr" 'Client version
           ' The Version and Uri constructors throw on a malformed field, and USR is then never
           ' sent.
-          Dim mininumProtocolVersion As New Version(params(1)) 'The lowest protocol version supported by the server                  
-          Dim recommendatedProtocolVersion As New Version(params(3)) 'Recommended protocol version 
+          Dim minimumProtocolVersion As New Version(params(1)) 'The lowest protocol version supported by the server                  
+          Dim recommendedProtocolVersion As New Version(params(3)) 'Recommended protocol version 
 
           Dim minimumClientUrl As New Uri(params(4)) 'URL where to download a new version if current version is below the minimum needed
           Dim recommendedClientUrl As New Uri(params(5)) 'URL where to download the recommended version
