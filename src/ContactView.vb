@@ -243,9 +243,9 @@ Public Class ContactView
         Dim target As TreeViewHitTestInfo = Me.HitTest(e.Location)
         If target.Node IsNot Nothing Then
             ' A first click only selects; clicking the already selected node toggles it.
-            Dim intoView As Boolean = Me.SelectedNode Is target.Node
+            Dim wasSelected As Boolean = Me.SelectedNode Is target.Node
             Me.SelectedNode = target.Node
-            If intoView Then Me.SelectedNode.Toggle()
+            If wasSelected Then Me.SelectedNode.Toggle()
         End If
         MyBase.OnMouseClick(e)
     End Sub

@@ -156,7 +156,7 @@ Namespace Msnp
             ' Reverse lookup; on failure the dotted address is used instead.
             Try
                 serverName = Dns.GetHostEntry(remoteEndPoint.Address).HostName
-            Catch e1 As SocketException
+            Catch ex As SocketException
                 serverName = remoteEndPoint.Address.ToString
             End Try
 

@@ -540,16 +540,16 @@ Namespace Msnp
           listDocument.AppendChild(listDocument.CreateElement("ml"))
       listRootElement.SetAttribute("l", 1)
       ' Sorting a copy leaves _contactList in its own order.
-      Dim _contacts As New List(Of Contact)(_contactList)
+      Dim sortedContacts As New List(Of Contact)(_contactList)
 
       Dim currentDomain As String = Nothing
       Dim currentDomainElement As Xml.XmlElement = Nothing
 
       ' Sorting by domain lets each domain get one d element. The sort ignores case but the check
       ' below does not, so "A.com" and "a.com" give two elements.
-      _contacts.Sort(New ContactDomainNameComparer)
+      sortedContacts.Sort(New ContactDomainNameComparer)
 
-      For Each contactObj As Contact In _contacts
+      For Each contactObj As Contact In sortedContacts
         Dim listFlag As Byte = contactObj.GetListFlag
         If listFlag = 0 Then Continue For
 
