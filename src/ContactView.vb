@@ -78,7 +78,6 @@ Public Class ContactView
     End Sub
 
     Protected Sub EditContactNodes(ByVal contact As Msnp.Contact)
-        Dim allow As Boolean = contact.HasRole(Msnp.Contact.MemberRole.Allow)
         Dim forward As Boolean = contact.HasRole(Msnp.Contact.MemberRole.Forward)
 
         ' Only contacts with the Forward role who are messenger users get nodes, and a group with
@@ -108,9 +107,6 @@ Public Class ContactView
     End Sub
 
     Protected Sub RemoveContactNodes(ByVal contact As Msnp.Contact)
-        Dim allow As Boolean = contact.HasRole(Msnp.Contact.MemberRole.Allow)
-        Dim forward As Boolean = contact.HasRole(Msnp.Contact.MemberRole.Forward)
-
         ' Removal does not check roles; it drops whatever node exists under each of the contact's
         ' groups.
         If contact.IsMessengerUser Then

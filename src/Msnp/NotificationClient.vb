@@ -216,14 +216,6 @@ Namespace Msnp
       If _disposedValue Then _
           Throw New ObjectDisposedException(Me.GetType().Name)
 
-      'Should work if tests were done in the right order - some tests depend on 
-      'previous ones
-      If params.Length >= 1 Then
-        Dim trId As Integer
-        Integer.TryParse(params(0), trId)
-
-      End If
-
       ' Command names are matched in lower case. Most replies carry the transaction ID in
       ' params(0), so their data starts at params(1); ubx, nln, fln and out are read from params(0).
       ' Branches index params without checking its length, so a short reply throws

@@ -457,7 +457,6 @@ Namespace Msnp
             Dim xmlNsMgr As New System.Xml.XmlNamespaceManager(xmlDoc.NameTable)
             xmlNsMgr.AddNamespace("S", "http://schemas.xmlsoap.org/soap/envelope/")
             xmlNsMgr.AddNamespace("psf", "http://schemas.microsoft.com/Passport/SoapServices/SOAPFault")
-            xmlNsMgr.AddNamespace("psf", "http://schemas.microsoft.com/Passport/SoapServices/SOAPFault")
             xmlNsMgr.AddNamespace("wst", "http://schemas.xmlsoap.org/ws/2004/04/trust")
             xmlNsMgr.AddNamespace("wsse", "http://schemas.xmlsoap.org/ws/2003/06/secext")
 
