@@ -2,7 +2,8 @@ Imports MessengerDotNET.Msnp
 Imports Xunit
 
 ''' <summary>
-''' The jobs through MsnpClient, as frmMain uses it, against the stand-in servers.
+''' Sign-in, the contact list, presence and sign-out through MsnpClient, as frmMain uses it,
+''' against the stand-in servers.
 ''' </summary>
 Public Class ClientTests
   Implements IDisposable

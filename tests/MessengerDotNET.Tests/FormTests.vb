@@ -4,7 +4,7 @@ Imports MessengerDotNET.Msnp
 Imports Xunit
 
 ''' <summary>
-''' The main window's jobs, through frmMain as the program builds it, against the stand-in servers.
+''' The main window, through frmMain as the program builds it, against the stand-in servers.
 ''' </summary>
 Public Class FormTests
   Implements IDisposable

@@ -2,7 +2,7 @@ Imports MessengerDotNET.Msnp
 Imports Xunit
 
 ''' <summary>
-''' The rules that the jobs rest on: status codes and names, list roles and flags, and the
+''' The rules that the client rests on: status codes and names, list roles and flags, and the
 ''' challenge response.
 ''' </summary>
 Public Class RuleTests
